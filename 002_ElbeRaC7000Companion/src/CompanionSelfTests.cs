@@ -10,6 +10,11 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
 using ElbeRa.C7000.Proof;
+using Org.BouncyCastle.Asn1.Sec;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Generators;
+using Org.BouncyCastle.Crypto.Parameters;
+using Org.BouncyCastle.Security;
 
 namespace ElbeRa.C7000.Companion
 {
@@ -257,7 +262,7 @@ namespace ElbeRa.C7000.Companion
                 "exact Torvonex USB instance is accepted for recovery");
             Assert(!C7000UsbRecovery.IsExactC7000InstanceId(@"USB\VID_0A41&PID_7004\ABC123"),
                 "another USB device cannot be restarted");
-            Assert(C7000UsbRecovery.ResolveHelperPath(@"C:\ElbeRa") == @"C:\ElbeRa\ElbeRa.C7000.UsbRecovery.exe",
+            Assert(C7000UsbRecovery.ResolveHelperPath(@"C:\ElbeRa").Replace('/', '\\') == @"C:\ElbeRa\ElbeRa.C7000.UsbRecovery.exe",
                 "the x86 companion elevates the packaged architecture-neutral USB recovery helper");
             // This depends on the deployed layout: the helper executable must be copied next to
             // the companion's base directory, or this check fails at run time.
@@ -576,17 +581,13 @@ namespace ElbeRa.C7000.Companion
                 Guid installationId = Guid.Parse("77777777-7777-4777-8777-777777777777");
                 byte[] publicKey;
                 byte[] signature;
-                using (CngKey key = CngKey.Create(CngAlgorithm.ECDsaP256))
-                using (ECDsaCng ecdsa = new ECDsaCng(key))
+                ECKeyPairGenerator generator = new ECKeyPairGenerator();
+                generator.Init(new ECKeyGenerationParameters(SecObjectIdentifiers.SecP256r1, new SecureRandom()));
+                AsymmetricCipherKeyPair key = generator.GenerateKeyPair();
                 {
-                    byte[] blob = key.Export(CngKeyBlobFormat.EccPublicBlob);
-                    publicKey = new byte[65];
-                    publicKey[0] = 0x04;
-                    // The CNG public blob starts with an 8-byte header (magic and key length),
-                    // followed by X and Y as 32 bytes each. Copying those 64 bytes after a 0x04
-                    // prefix produces the 65-byte uncompressed point form that VerifyP256
-                    // receives.
-                    Buffer.BlockCopy(blob, 8, publicKey, 1, 64);
+                    // The uncompressed public point is 0x04 followed by X and Y as 32 bytes
+                    // each: the 65-byte form that VerifyP256 receives.
+                    publicKey = ((ECPublicKeyParameters)key.Public).Q.GetEncoded(false);
                     PairingVerificationRequest request = new PairingVerificationRequest
                     {
                         ClientInstallationId = installationId,
@@ -598,13 +599,16 @@ namespace ElbeRa.C7000.Companion
                         PairingCode = authority.PairingCode,
                         FingerprintConfirmed = true
                     };
-                    // ECDsaCng.SignData returns the raw r||s pair, 64 bytes for P-256, not DER.
-                    // The proof is checked in that fixed-width form.
-                    ecdsa.HashAlgorithm = CngAlgorithm.Sha256;
+                    // PLAIN-ECDSA returns the raw r||s pair, 64 bytes for P-256, not DER. The
+                    // proof is checked in that fixed-width form.
+                    ISigner ecdsa = SignerUtilities.GetSigner("SHA-256withPLAIN-ECDSA");
+                    ecdsa.Init(true, key.Private);
                     // The request is signed before SignatureBase64 is set. This only verifies if
                     // CanonicalProofBytes leaves that field out, or if it is still null when
                     // signing and when verifying.
-                    signature = ecdsa.SignData(PairingAuthority.CanonicalProofBytes(request));
+                    byte[] proof = PairingAuthority.CanonicalProofBytes(request);
+                    ecdsa.BlockUpdate(proof, 0, proof.Length);
+                    signature = ecdsa.GenerateSignature();
                     request.SignatureBase64 = Convert.ToBase64String(signature);
 
                     Assert(PairingAuthority.VerifyP256(publicKey,

@@ -6,6 +6,10 @@ using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
 using System.Web.Script.Serialization;
+using Org.BouncyCastle.Asn1.X9;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Parameters;
+using Org.BouncyCastle.Security;
 
 namespace ElbeRa.C7000.Companion
 {
@@ -287,19 +291,15 @@ namespace ElbeRa.C7000.Companion
             if (x963PublicKey == null || x963PublicKey.Length != 65 || x963PublicKey[0] != 0x04) return false;
             if (rawSignature == null || rawSignature.Length != 64) return false;
 
-            // Builds a CNG ECC public blob: a 4-byte magic, a 4-byte key length of 32, then X and
-            // Y copied without the leading 0x04.
-            byte[] eccBlob = new byte[8 + 64];
-            Buffer.BlockCopy(BitConverter.GetBytes((uint)0x31534345), 0, eccBlob, 0, 4); // BCRYPT_ECDSA_PUBLIC_P256_MAGIC
-            Buffer.BlockCopy(BitConverter.GetBytes((uint)32), 0, eccBlob, 4, 4);
-            Buffer.BlockCopy(x963PublicKey, 1, eccBlob, 8, 64);
-
-            using (CngKey key = CngKey.Import(eccBlob, CngKeyBlobFormat.EccPublicBlob))
-            using (ECDsaCng ecdsa = new ECDsaCng(key))
-            {
-                ecdsa.HashAlgorithm = CngAlgorithm.Sha256;
-                return ecdsa.VerifyData(data, rawSignature);
-            }
+            // The point is decoded on the P-256 curve, and r and s are the two unsigned 32-byte
+            // halves of the signature.
+            X9ECParameters curve = ECNamedCurveTable.GetByName("P-256");
+            ECDomainParameters domain = new ECDomainParameters(curve.Curve, curve.G, curve.N, curve.H);
+            ECPublicKeyParameters key = new ECPublicKeyParameters(curve.Curve.DecodePoint(x963PublicKey), domain);
+            ISigner verifier = SignerUtilities.GetSigner("SHA-256withPLAIN-ECDSA");
+            verifier.Init(false, key);
+            verifier.BlockUpdate(data, 0, data.Length);
+            return verifier.VerifySignature(rawSignature);
         }
 
         private void RecordFailure()

@@ -28,9 +28,10 @@ namespace ElbeRa.C7000.Companion
                 }
             }
 
-            // Only a 4-byte pointer size is accepted, so the process must run as 32-bit before any
-            // vendor code loads.
-            if (IntPtr.Size != 4)
+            // On Windows only a 4-byte pointer size is accepted, so the process must run as 32-bit
+            // before the vendor's 32-bit runtime loads; elsewhere the runtime is built for the
+            // process.
+            if (IntPtr.Size != 4 && Environment.OSVersion.Platform == PlatformID.Win32NT)
             {
                 MessageBox.Show(
                     "ElbeRa C-7000 Companion must run as an x86/32-bit process. Rebuild Release|x86 before connecting the meter.",
