@@ -1,0 +1,71 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using ElbeRa.C7000.Proof;
+using static ElbeRa.C7000.Companion.Tests.TestRunner;
+
+namespace ElbeRa.C7000.Companion.Tests
+{
+    internal static class CompanionPartsTests
+    {
+        public static IEnumerable<KeyValuePair<string, Action>> Cases()
+        {
+            yield return new KeyValuePair<string, Action>("diagnostics: the exported ZIP holds the report and the events", ExportDiagnostics);
+            yield return new KeyValuePair<string, Action>("runtime folder: one inside the repository is refused", RuntimeInsideRepository);
+            yield return new KeyValuePair<string, Action>("USB recovery: the helper's exit code comes back, another device is refused", UsbRecovery);
+        }
+
+        private static void ExportDiagnostics()
+        {
+            string directory = TemporaryDirectory("Export");
+            try
+            {
+                LocalLogStore logs = new LocalLogStore(Path.Combine(directory, "Logs"));
+                logs.Info("test.exported", "an event for the export");
+                NetworkAdapterChoice adapter = new NetworkAdapterChoice { Name = "elbera0", InterfaceType = "Ethernet", OperationalStatus = "Up", IPv4Address = "198.51.100.1" };
+                CompanionDiagnosticReport report = DiagnosticExporter.BuildReport(adapter, new RuntimeInspection(), new PreflightResult { Code = "ready" }, new MeasurementAttempt { Number = 1 }, logs, new LanBridgeSnapshot());
+                string zip = Path.Combine(directory, "diagnostics.zip");
+                DiagnosticExporter.ExportZip(zip, report, logs.SnapshotExportText());
+                using (ZipArchive archive = ZipFile.OpenRead(zip))
+                {
+                    string json = new StreamReader(archive.GetEntry("companion-diagnostics.json").Open()).ReadToEnd();
+                    string events = new StreamReader(archive.GetEntry("companion-events.log").Open()).ReadToEnd();
+                    Assert(json.Contains("\"Name\":\"elbera0\"") && json.Contains("198.51.100.1"), "the report names the adapter");
+                    Assert(events.Contains("test.exported"), "the events log holds the logged event");
+                }
+                logs.ClearLocalLogs();
+                Assert(logs.SnapshotText().Length == 0 && !logs.SnapshotExportText().Contains("test.exported"), "Clear Local Logs empties the events");
+            }
+            finally { Directory.Delete(directory, true); }
+        }
+
+        private static void RuntimeInsideRepository()
+        {
+            string inside = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "runtime-inside-repository");
+            Directory.CreateDirectory(inside);
+            try
+            {
+                File.WriteAllText(Path.Combine(inside, "C7000_SDK.dll"), "placeholder");
+                File.WriteAllText(Path.Combine(inside, "SkCommIo.dll"), "placeholder");
+                RuntimeInspection inspection = RuntimeInspector.Inspect(inside);
+                string error;
+                Assert(inspection.Code == "runtimeInsideRepository" && !inspection.IsComplete, "a runtime inside the repository is not used");
+                Assert(!new RuntimeLocationStore(Path.Combine(inside, "runtime-path.txt")).TryRemember(inside, out error) && error == inspection.Guidance,
+                    "it is not remembered either");
+                Assert(RuntimeInspector.Inspect(RuntimeDirectory).Code == "runtimeDetected", "the stand-in runtime outside it is detected");
+            }
+            finally { Directory.Delete(inside, true); }
+        }
+
+        private static void UsbRecovery()
+        {
+            Assert(C7000UsbRecovery.RestartAsync(@"USB\VID_0A41&PID_7003\STANDIN0001").GetAwaiter().GetResult() == 101,
+                "off Windows the helper has no pnputil and returns 101");
+            bool refused = false;
+            try { C7000UsbRecovery.RestartAsync(@"USB\VID_0A41&PID_7004\STANDIN0001"); }
+            catch (InvalidOperationException) { refused = true; }
+            Assert(refused, "another USB device is never restarted");
+        }
+    }
+}
