@@ -2,10 +2,10 @@
 # Builds the stand-in meter (SkCommIo.c) and the SDK, and lays out a stand-in runtime folder
 # outside the repository: C7000_SDK.dll, its Mono .config and SkCommIo.dll. The device-manager
 # stand-ins libsetupapi.so and libcfgmgr32.so stay in stubs/build for LD_LIBRARY_PATH.
-# Usage: stubs/build-runtime.sh [runtime folder]   (default: /tmp/elbera-c7000-standin-runtime)
+# Usage: stubs/build-runtime.sh [runtime folder]   (default: $HOME/elbera-c7000-standin-runtime)
 set -euo pipefail
 here="$(cd "$(dirname "$0")" && pwd)"
-runtime="${1:-${C7000_STANDIN_RUNTIME:-/tmp/elbera-c7000-standin-runtime}}"
+runtime="${1:-${C7000_STANDIN_RUNTIME:-$HOME/elbera-c7000-standin-runtime}}"
 mkdir -p "$here/build" "$runtime"
 gcc -shared -fPIC -O2 -Wall -o "$here/build/SkCommIo.dll" "$here/SkCommIo.c" -lm
 cp "$here/build/SkCommIo.dll" "$here/build/libsetupapi.so"

@@ -130,6 +130,11 @@ namespace ElbeRa.C7000.Companion
             _resolution = _runtimeStore.Resolve(AppDomain.CurrentDomain.BaseDirectory);
             _runtimeText.Text = _resolution.Inspection.Guidance + (_resolution.Inspection.IsComplete ? " (" + _resolution.Source + ")" : string.Empty);
             UpdateMeterButtons();
+            if (_lastPreflight == null && !_resolution.Inspection.IsComplete)
+            {
+                _headline.Text = "Choose the C-7000 runtime folder";
+                _guidance.Text = _resolution.Inspection.Guidance;
+            }
             if (connect && _resolution.Inspection.IsComplete)
                 RunMeterTask(() => _coordinator.ConnectAsync(_resolution.Directory));
         }
@@ -357,7 +362,7 @@ namespace ElbeRa.C7000.Companion
 
         private void AddCard(Panel card, string eyebrow, params Control[] controls)
         {
-            FlowLayoutPanel stack = new FlowLayoutPanel { FlowDirection = FlowDirection.TopDown, WrapContents = false, AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, BackColor = card.BackColor };
+            FlowLayoutPanel stack = new FlowLayoutPanel { FlowDirection = FlowDirection.TopDown, WrapContents = false, AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, BackColor = card.BackColor, Location = new Point(card.Padding.Left, card.Padding.Top) };
             stack.Controls.Add(UiTheme.Eyebrow(eyebrow));
             stack.Controls.AddRange(controls);
             card.Controls.Add(stack);
@@ -369,7 +374,7 @@ namespace ElbeRa.C7000.Companion
 
         private static FlowLayoutPanel Row(params Control[] controls)
         {
-            FlowLayoutPanel row = new FlowLayoutPanel { FlowDirection = FlowDirection.LeftToRight, AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new Padding(0, 8, 0, 0) };
+            FlowLayoutPanel row = new FlowLayoutPanel { FlowDirection = FlowDirection.LeftToRight, WrapContents = false, AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new Padding(0, 8, 0, 0) };
             row.Controls.AddRange(controls);
             return row;
         }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.IO.Compression;
 using ElbeRa.C7000.Proof;
@@ -66,6 +67,18 @@ namespace ElbeRa.C7000.Companion.Tests
             try { C7000UsbRecovery.RestartAsync(@"USB\VID_0A41&PID_7004\STANDIN0001"); }
             catch (InvalidOperationException) { refused = true; }
             Assert(refused, "another USB device is never restarted");
+            Assert(Helper(@"USB\VID_0A41&PID_7004\STANDIN0001") == 100 && Helper("--self-test") == 101,
+                "the helper itself refuses a bad id, and its self-test finds no pnputil off Windows");
+        }
+
+        private static int Helper(string argument)
+        {
+            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + C7000UsbRecovery.ResolveHelperPath(AppDomain.CurrentDomain.BaseDirectory) + "\" \"" + argument + "\"") { UseShellExecute = false };
+            using (Process helper = Process.Start(start))
+            {
+                helper.WaitForExit();
+                return helper.ExitCode;
+            }
         }
     }
 }

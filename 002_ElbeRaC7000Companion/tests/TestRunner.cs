@@ -11,7 +11,7 @@ namespace ElbeRa.C7000.Companion.Tests
     internal static class TestRunner
     {
         internal static readonly string RuntimeDirectory =
-            Environment.GetEnvironmentVariable("C7000_STANDIN_RUNTIME") ?? "/tmp/elbera-c7000-standin-runtime";
+            Environment.GetEnvironmentVariable("C7000_STANDIN_RUNTIME") ?? Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "elbera-c7000-standin-runtime");
 
         private static int Main()
         {
