@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Builds everything and runs every test: the companion's --self-test, the SDK's VB tests and
 # example, and the companion's C# tests, all against the stand-in runtime. Exits non-zero on any
-# failure and ends with the total "N passed, N failed".
+# failure and ends with the total "N passed, N failed". Runs as root: the driver download
+# stand-in (stubs/driver-download-standin.sh) edits /etc/hosts while the C# tests run.
 set -uo pipefail
 cd "$(dirname "$0")"
 ./build.sh || exit 1
@@ -28,6 +29,8 @@ grep -qx "Companion self-test passed." "$log" && [ $status -eq 0 ] && passed=$((
 (cd 001_C7000/tests/bin/Release/net48 && mono C7000.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
 (cd 001_C7000/example/bin/Release/net48 && mono C7000.Example.exe) | tee "$log"
 grep -q "^SK_Disconnect: SUCCESS" "$log" && passed=$((passed + 1)) || failed=$((failed + 1))
+stubs/driver-download-standin.sh start
+trap 'stubs/driver-download-standin.sh stop' EXIT
 (cd 002_ElbeRaC7000Companion/tests/bin/Release/net48 && mono ElbeRa.C7000.Companion.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
 
 rm -f "$log"

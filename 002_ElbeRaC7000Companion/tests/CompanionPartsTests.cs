@@ -15,6 +15,7 @@ namespace ElbeRa.C7000.Companion.Tests
             yield return new KeyValuePair<string, Action>("diagnostics: the exported ZIP holds the report and the events", ExportDiagnostics);
             yield return new KeyValuePair<string, Action>("runtime folder: one inside the repository is refused", RuntimeInsideRepository);
             yield return new KeyValuePair<string, Action>("USB recovery: the helper's exit code comes back, another device is refused", UsbRecovery);
+            yield return new KeyValuePair<string, Action>("driver install: a download that fails its pinned SHA-256 is never run", DriverDownload);
         }
 
         private static void ExportDiagnostics()
@@ -69,6 +70,26 @@ namespace ElbeRa.C7000.Companion.Tests
             Assert(refused, "another USB device is never restarted");
             Assert(Helper(@"USB\VID_0A41&PID_7004\STANDIN0001") == 100 && Helper("--self-test") == 101,
                 "the helper itself refuses a bad id, and its self-test finds no pnputil off Windows");
+        }
+
+        /// <summary>
+        /// Runs against stubs/driver-download-standin.sh, which test.sh starts.
+        /// </summary>
+        private static void DriverDownload()
+        {
+            int reported = -1;
+            string refusal = null;
+            try { C7000DriverInstaller.DownloadAndRunAsync(new SynchronousProgress(percent => reported = percent)).GetAwaiter().GetResult(); }
+            catch (InvalidDataException error) { refusal = error.Message; }
+            Assert(reported == 100, "the download's progress is reported");
+            Assert(refusal != null && refusal.Contains("failed its pinned SHA-256 check"), "the stand-in package is refused by its hash");
+        }
+
+        private sealed class SynchronousProgress : IProgress<int>
+        {
+            private readonly Action<int> _report;
+            public SynchronousProgress(Action<int> report) { _report = report; }
+            public void Report(int value) { _report(value); }
         }
 
         private static int Helper(string argument)
