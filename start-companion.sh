@@ -45,6 +45,14 @@ if ! ip netns list | grep -qw elbera; then
     ip netns exec elbera ip link set elbera1 up
 fi
 
+# Mono keeps named mutexes inside one process, so the companion's own single-instance mutex cannot
+# see another copy here; this lock stands in for it, with the same exit code 2.
+exec 9>/tmp/elbera-c7000-companion.lock
+if ! flock -n 9; then
+    echo "Another ElbeRa C-7000 Companion is already running." >&2
+    exit 2
+fi
+
 echo "Stand-in runtime folder: $runtime"
 echo "Stand-in meter file:     $meter"
 echo "Display:                 $DISPLAY (network namespace: elbera)"
