@@ -31,7 +31,7 @@ grep -qx "Companion self-test passed." "$log" && [ $status -eq 0 ] && passed=$((
 grep -q "^SK_Disconnect: SUCCESS" "$log" && passed=$((passed + 1)) || failed=$((failed + 1))
 stubs/driver-download-standin.sh start
 trap 'stubs/driver-download-standin.sh stop' EXIT
-(cd 002_ElbeRaC7000Companion/tests/bin/Release/net48 && mono ElbeRa.C7000.Companion.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
+(cd 002_ElbeRaC7000Companion/tests/bin/Release/net48 && xvfb-run -a mono ElbeRa.C7000.Companion.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
 
 rm -f "$log"
 echo "$passed passed, $failed failed"

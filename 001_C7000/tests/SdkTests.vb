@@ -1,6 +1,5 @@
 ' Tests of C7000.SDK against the stand-in meter (stubs/SkCommIo.c). Each case writes the meter file
 ' that C7000_STANDIN_METER names; the run ends with one line "N passed, N failed".
-Imports C7000.SDK
 
 Module SdkTests
 

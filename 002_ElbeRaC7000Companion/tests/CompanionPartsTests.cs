@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.IO.Compression;
+using System.Linq;
+using System.Windows.Forms;
 using ElbeRa.C7000.Proof;
 using static ElbeRa.C7000.Companion.Tests.TestRunner;
 
@@ -12,10 +14,34 @@ namespace ElbeRa.C7000.Companion.Tests
     {
         public static IEnumerable<KeyValuePair<string, Action>> Cases()
         {
+            yield return new KeyValuePair<string, Action>("start: the adapter dialog offers no loopback, and Cancel leaves no adapter", AdapterDialogCancel);
             yield return new KeyValuePair<string, Action>("diagnostics: the exported ZIP holds the report and the events", ExportDiagnostics);
             yield return new KeyValuePair<string, Action>("runtime folder: one inside the repository is refused", RuntimeInsideRepository);
             yield return new KeyValuePair<string, Action>("USB recovery: the helper's exit code comes back, another device is refused", UsbRecovery);
             yield return new KeyValuePair<string, Action>("driver install: a download that fails its pinned SHA-256 is never run", DriverDownload);
+        }
+
+        /// <summary>
+        /// Needs a display; test.sh runs these tests under Xvfb.
+        /// </summary>
+        private static void AdapterDialogCancel()
+        {
+            using (AdapterSelectionForm dialog = new AdapterSelectionForm())
+            {
+                ListBox adapters = Descendants(dialog).OfType<ListBox>().Single();
+                Assert(adapters.Items.Cast<NetworkAdapterChoice>().All(choice => choice.IPv4Address != "127.0.0.1"), "loopback is not offered");
+                dialog.Shown += delegate { ((Button)dialog.CancelButton).PerformClick(); };
+                Assert(dialog.ShowDialog() == DialogResult.Cancel && dialog.SelectedAdapter == null, "Cancel returns without an adapter");
+            }
+        }
+
+        private static IEnumerable<Control> Descendants(Control parent)
+        {
+            foreach (Control child in parent.Controls)
+            {
+                yield return child;
+                foreach (Control descendant in Descendants(child)) yield return descendant;
+            }
         }
 
         private static void ExportDiagnostics()
