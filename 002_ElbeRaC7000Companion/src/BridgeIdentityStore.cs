@@ -1,7 +1,5 @@
 using System;
-using System.Globalization;
 using System.IO;
-using System.Linq;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
@@ -62,17 +60,7 @@ namespace ElbeRa.C7000.Companion
         /// </summary>
         public BridgeTlsIdentity LoadOrCreate()
         {
-            BridgeIdentityRecord record = Load() ?? Create();
-            X509Certificate2 certificate = new X509Certificate2(Convert.FromBase64String(record.pkcs12), record.password, X509KeyStorageFlags.Exportable);
-            string fingerprint = FingerprintSha256(certificate.GetRawCertData());
-            return new BridgeTlsIdentity
-            {
-                Certificate = certificate,
-                FingerprintSha256 = fingerprint,
-                ShortFingerprint = ShortFingerprint(fingerprint),
-                BridgeName = "ElbeRa C-7000 — " + Environment.MachineName,
-                BridgeId = Guid.Parse(record.bridgeID)
-            };
+            return Load() ?? Identity(Create());
         }
 
         public static string FingerprintSha256(byte[] rawCertData)
@@ -87,26 +75,36 @@ namespace ElbeRa.C7000.Companion
         public static string ShortFingerprint(string fingerprint)
         {
             if (string.IsNullOrWhiteSpace(fingerprint)) return null;
-            string head = fingerprint.ToUpperInvariant().Substring(0, Math.Min(16, fingerprint.Length));
-            return string.Join("-", Enumerable.Range(0, (head.Length + 3) / 4).Select(index => head.Substring(index * 4, Math.Min(4, head.Length - index * 4))));
+            string head = fingerprint.ToUpperInvariant();
+            return string.Join("-", head.Substring(0, 4), head.Substring(4, 4), head.Substring(8, 4), head.Substring(12, 4));
         }
 
-        private BridgeIdentityRecord Load()
+        private BridgeTlsIdentity Load()
         {
             try
             {
                 if (!File.Exists(_identityPath)) return null;
                 byte[] bytes = ProtectedData.Unprotect(File.ReadAllBytes(_identityPath), Entropy, DataProtectionScope.CurrentUser);
-                BridgeIdentityRecord record = new JavaScriptSerializer().Deserialize<BridgeIdentityRecord>(Encoding.UTF8.GetString(bytes));
-                Guid id;
-                if (record == null || !Guid.TryParse(record.bridgeID, out id)) return null;
-                new X509Certificate2(Convert.FromBase64String(record.pkcs12), record.password, X509KeyStorageFlags.Exportable).Dispose();
-                return record;
+                return Identity(new JavaScriptSerializer().Deserialize<BridgeIdentityRecord>(Encoding.UTF8.GetString(bytes)));
             }
             catch
             {
                 return null;
             }
+        }
+
+        private static BridgeTlsIdentity Identity(BridgeIdentityRecord record)
+        {
+            X509Certificate2 certificate = new X509Certificate2(Convert.FromBase64String(record.pkcs12), record.password, X509KeyStorageFlags.Exportable);
+            string fingerprint = FingerprintSha256(certificate.GetRawCertData());
+            return new BridgeTlsIdentity
+            {
+                Certificate = certificate,
+                FingerprintSha256 = fingerprint,
+                ShortFingerprint = ShortFingerprint(fingerprint),
+                BridgeName = "ElbeRa C-7000 — " + Environment.MachineName,
+                BridgeId = Guid.Parse(record.bridgeID)
+            };
         }
 
         private BridgeIdentityRecord Create()

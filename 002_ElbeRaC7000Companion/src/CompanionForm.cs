@@ -58,16 +58,16 @@ namespace ElbeRa.C7000.Companion
 
             _runtimeText = Wrapped(UiTheme.Label(string.Empty, false));
             AddCard(UiTheme.CardPanel(), "External runtime", _runtimeText,
-                Row(Action("Choose Runtime Folder…", false, ChooseRuntimeFolder), Action("Forget Runtime Folder", false, ForgetRuntimeFolder)));
+                Row(ActionButton("Choose Runtime Folder…", false, ChooseRuntimeFolder), ActionButton("Forget Runtime Folder", false, ForgetRuntimeFolder)));
 
             _meterText = Wrapped(UiTheme.Label("No meter session.", false));
             _meterAction = Wrapped(UiTheme.Label(string.Empty, false));
-            _connect = Action("Connect", true, delegate { RunMeterTask(() => _coordinator.ConnectAsync(_resolution == null ? null : _resolution.Directory)); });
-            _recheck = Action("Recheck", false, delegate { RunMeterTask(() => _coordinator.RefreshAsync()); });
-            _test = Action("Test Measurement", true, RunTestMeasurement);
-            _disconnect = Action("Disconnect", false, Disconnect);
-            _installDriver = Action("Install C-7000 Driver", true, InstallDriver);
-            _recoverUsb = Action("Recover C-7000 USB", true, RecoverUsb);
+            _connect = ActionButton("Connect", true, delegate { RunMeterTask(() => _coordinator.ConnectAsync(_resolution == null ? null : _resolution.Directory)); });
+            _recheck = ActionButton("Recheck", false, delegate { RunMeterTask(() => _coordinator.RefreshAsync()); });
+            _test = ActionButton("Test Measurement", true, RunTestMeasurement);
+            _disconnect = ActionButton("Disconnect", false, Disconnect);
+            _installDriver = ActionButton("Install C-7000 Driver", true, InstallDriver);
+            _recoverUsb = ActionButton("Recover C-7000 USB", true, RecoverUsb);
             _installDriver.Visible = false;
             _recoverUsb.Visible = false;
             AddCard(UiTheme.CardPanel(), "Meter", _meterText, Row(_connect, _recheck, _test, _disconnect), Row(_installDriver, _recoverUsb), _meterAction);
@@ -80,12 +80,12 @@ namespace ElbeRa.C7000.Companion
 
             _lanText = Wrapped(UiTheme.Label("The LAN bridge is starting.", false));
             AddCard(UiTheme.CardPanel(), "LAN bridge", _lanText,
-                Row(Action("New Pairing Code", false, delegate { if (_bridge != null) _bridge.RegeneratePairingCode(); }),
-                    Action("Forget ElbeRa Devices", false, delegate { if (_bridge != null) _bridge.ForgetAllAuthorizations(); })));
+                Row(ActionButton("New Pairing Code", false, delegate { if (_bridge != null) _bridge.RegeneratePairingCode(); }),
+                    ActionButton("Forget ElbeRa Devices", false, delegate { if (_bridge != null) _bridge.ForgetAllAuthorizations(); })));
 
             _diagnosticsText = Wrapped(UiTheme.Label("Recent events", false));
             AddCard(UiTheme.CardPanel(), "Diagnostics", _diagnosticsText,
-                Row(Action("Export Diagnostics…", false, ExportDiagnostics), Action("Clear Local Logs", false, ClearLocalLogs)), _events);
+                Row(ActionButton("Export Diagnostics…", false, ExportDiagnostics), ActionButton("Clear Local Logs", false, ClearLocalLogs)), _events);
         }
 
         private void StartParts()
@@ -379,7 +379,7 @@ namespace ElbeRa.C7000.Companion
             return row;
         }
 
-        private static Button Action(string text, bool primary, Action action)
+        private static Button ActionButton(string text, bool primary, Action action)
         {
             Button button = UiTheme.Button(text, primary);
             button.Click += delegate { action(); };

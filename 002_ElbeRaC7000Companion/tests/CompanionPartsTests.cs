@@ -14,11 +14,11 @@ namespace ElbeRa.C7000.Companion.Tests
     {
         public static IEnumerable<KeyValuePair<string, Action>> Cases()
         {
-            yield return new KeyValuePair<string, Action>("start: the adapter dialog offers no loopback, and Cancel leaves no adapter", AdapterDialogCancel);
-            yield return new KeyValuePair<string, Action>("diagnostics: the exported ZIP holds the report and the events", ExportDiagnostics);
-            yield return new KeyValuePair<string, Action>("runtime folder: one inside the repository is refused", RuntimeInsideRepository);
-            yield return new KeyValuePair<string, Action>("USB recovery: the helper's exit code comes back, another device is refused", UsbRecovery);
-            yield return new KeyValuePair<string, Action>("driver install: a download that fails its pinned SHA-256 is never run", DriverDownload);
+            yield return Case("start: the adapter dialog offers no loopback, and Cancel leaves no adapter", AdapterDialogCancel);
+            yield return Case("diagnostics: the exported ZIP holds the report and the events", ExportDiagnostics);
+            yield return Case("runtime folder: one inside the repository is refused", RuntimeInsideRepository);
+            yield return Case("USB recovery: the helper's exit code comes back, another device is refused", UsbRecovery);
+            yield return Case("driver install: a download that fails its pinned SHA-256 is never run", DriverDownload);
         }
 
         /// <summary>

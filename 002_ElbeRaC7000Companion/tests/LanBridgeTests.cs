@@ -4,8 +4,6 @@ using System.IO;
 using System.Net.Security;
 using System.Net.Sockets;
 using System.Security.Authentication;
-using System.Security.Cryptography.X509Certificates;
-using System.Text;
 using Org.BouncyCastle.Asn1.Sec;
 using Org.BouncyCastle.Crypto;
 using Org.BouncyCastle.Crypto.Generators;
@@ -19,9 +17,9 @@ namespace ElbeRa.C7000.Companion.Tests
     {
         public static IEnumerable<KeyValuePair<string, Action>> Cases()
         {
-            yield return new KeyValuePair<string, Action>("LAN bridge: pairing, control and a measurement over TLS", PairControlAndMeasure);
-            yield return new KeyValuePair<string, Action>("LAN bridge: protocol errors before hello and on old sequences", ProtocolErrors);
-            yield return new KeyValuePair<string, Action>("bridge identity: a reload keeps the fingerprint, an unreadable file gives a new one", IdentityPersists);
+            yield return Case("LAN bridge: pairing, control and a measurement over TLS", PairControlAndMeasure);
+            yield return Case("LAN bridge: protocol errors before hello and on old sequences", ProtocolErrors);
+            yield return Case("bridge identity: a reload keeps the fingerprint, an unreadable file gives a new one", IdentityPersists);
         }
 
         private static void PairControlAndMeasure()

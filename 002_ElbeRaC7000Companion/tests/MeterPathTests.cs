@@ -17,11 +17,6 @@ namespace ElbeRa.C7000.Companion.Tests
             yield return Case("meter path: USB probe turns a missing meter into driver or recovery guidance", UsbProbeGuidance);
         }
 
-        private static KeyValuePair<string, Action> Case(string name, Action test)
-        {
-            return new KeyValuePair<string, Action>(name, test);
-        }
-
         private static void MeasurementReachesTheSdk()
         {
             Meter("x=0.4476", "y=0.4074", "lux=812", "cct=2856", "duv=0.0001", "measuring_ms=300");

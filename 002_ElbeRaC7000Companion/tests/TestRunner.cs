@@ -38,6 +38,11 @@ namespace ElbeRa.C7000.Companion.Tests
             return failed == 0 ? 0 : 1;
         }
 
+        internal static KeyValuePair<string, Action> Case(string name, Action test)
+        {
+            return new KeyValuePair<string, Action>(name, test);
+        }
+
         internal static void Assert(bool condition, string name)
         {
             if (!condition) throw new InvalidOperationException("Test failed: " + name);
