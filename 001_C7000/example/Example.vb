@@ -4,7 +4,9 @@ Module Example
 
     Sub Main()
         Dim sdk As New C7000.SDK()
-        Console.WriteLine("SK_Connect: " & Status(sdk.SK_Connect()))
+        Dim connectResult As Long = sdk.SK_Connect()
+        Console.WriteLine("SK_Connect: " & Status(connectResult))
+        If connectResult <> C7000.SDK.SKF_STATUS_COM.SUCCESS Then Environment.Exit(1)
 
         Dim info As New C7000.SDK.SKS_DEVICE_INFO()
         Console.WriteLine("SK_GetDeviceInfo: " & Status(sdk.SK_GetDeviceInfo(info)) &
