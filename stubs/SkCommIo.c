@@ -119,6 +119,7 @@ static void read_meter(meter_t *m)
     }
     if (file) fclose(file);
     for (int i = 0; !ri_given && i < 15; i++) m->ri[i] = m->ra;
+    if (!m->connected) remote_mode = 0; /* a meter that went away comes back out of remote mode */
 }
 
 /* Values travel most significant byte first. */

@@ -344,6 +344,20 @@ namespace ElbeRa.C7000.Companion
                     "unsupported firmware blocks another test");
             }
 
+            // An Under reading with N/A TM-30 fields is unusable, so it leaves the firmware unjudged
+            // and the next test allowed.
+            FakeMeterSdk underRange = new FakeMeterSdk { Result = CompleteResult() };
+            underRange.Result.Illuminance.Lux = "Under";
+            underRange.Result.Tm30.Rf = "N/A";
+            underRange.Result.Tm30.Rg = "N/A";
+            using (MeterEngine engine = Engine(underRange))
+            {
+                engine.ConnectAndPreflight();
+                TestMeasurementResult result = engine.RunTestMeasurement(CancellationToken.None);
+                Assert(result.Attempt.Classification == "lowLight" && result.Preflight.CanTest,
+                    "an unusable reading does not mark the firmware unsupported");
+            }
+
             // NeverCompletes keeps the fake reporting status 3 after StartMeasuring. Because the
             // fake clock advances only through Sleep, the engine's time limit runs out with no
             // real waiting.

@@ -56,8 +56,9 @@ namespace ElbeRa.C7000.Companion
         {
             lock (_gate)
             {
-                // Heartbeats only renew the current owner.
-                if (_peerId.HasValue && _peerId.Value == peerId)
+                // Heartbeats only renew the current owner. A lapsed lease is left for the expiry
+                // check to end and report.
+                if (_peerId.HasValue && _peerId.Value == peerId && _utcNow() - _lastHeartbeatUtc < _leaseDuration)
                     _lastHeartbeatUtc = _utcNow();
             }
         }

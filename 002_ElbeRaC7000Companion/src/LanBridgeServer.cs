@@ -385,6 +385,10 @@ namespace ElbeRa.C7000.Companion
 
         private async Task HandlePairingBeginAsync(BridgePeer peer, BridgeWireMessage message)
         {
+            // Pairing keeps the installation that hello named, so an authorization cannot pass to
+            // another installation on this connection.
+            if (peer.ClientInstallationId != BridgeWireProtocol.RequiredGuid(message.Payload, "clientInstallationID"))
+                throw new InvalidDataException("pairingBegin must name the installation that hello named.");
             peer.PendingAuthorizationId = BridgeWireProtocol.OptionalGuid(message.Payload, "authorizationID");
             peer.ClientInstallationId = BridgeWireProtocol.RequiredGuid(message.Payload, "clientInstallationID");
             peer.ClientName = BridgeWireProtocol.RequiredString(message.Payload, "clientName");

@@ -101,15 +101,14 @@ namespace ElbeRa.C7000.Companion
                     if (socket == null)
                     {
                         socket = CreateSocket();
-                        // Dispose may have run while the socket was being created. Closing it here
-                        // keeps a new socket from being published after shutdown.
+                        ReplaceSocket(socket);
+                        // Dispose may have run while the socket was being created or published and
+                        // found none to close. Closing it here keeps no socket open after shutdown.
                         if (_stopping)
                         {
-                            socket.Close();
+                            RemoveAndCloseSocket(socket);
                             break;
                         }
-
-                        ReplaceSocket(socket);
                     }
 
                     RunSocket(socket);
@@ -156,9 +155,11 @@ namespace ElbeRa.C7000.Companion
                     // Blocks for at most the one-second receive timeout, so announcements and the
                     // stop flag are rechecked about once a second.
                     byte[] request = socket.Receive(ref remote);
-                    // Any packet whose ASCII text contains the service label gets a full multicast
-                    // response. The packet is not parsed as a DNS question.
-                    if (ContainsAsciiIgnoringCase(request, "_elbera-c7k"))
+                    // Any query whose ASCII text contains the service label gets a full multicast
+                    // response. Of the header only the response flag is read, so no response, this
+                    // bridge's own or another's, is answered. The packet is not parsed as a DNS
+                    // question.
+                    if (ContainsAsciiIgnoringCase(request, "_elbera-c7k") && (request[2] & 0x80) == 0)
                     {
                         byte[] response = BuildResponse(120);
                         socket.Send(response, response.Length, multicastEndpoint);

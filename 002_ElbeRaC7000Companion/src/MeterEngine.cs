@@ -54,6 +54,8 @@ namespace ElbeRa.C7000.Companion
                     _sdk.Connect();
                     _connected = true;
                     _sessionOpened = true;
+                    // A new session starts out of remote mode, so it is requested again below.
+                    _remote = false;
                 }
                 return EvaluateAndConfigure();
             }
@@ -138,12 +140,13 @@ namespace ElbeRa.C7000.Companion
                 ValidateResultShape(attempt.Result);
                 ClassifyResult(attempt, completed);
                 // The firmware verdict comes only from a full, shape-checked result, so it is set
-                // only when no exception was thrown above. Note that it is recorded even when
-                // ClassifyResult marked the reading unusable.
-                _firmwareSupported = HasFullFirmwareCapability(attempt.Result);
-                // A false verdict overrides whatever ClassifyResult decided, including a "valid"
-                // reading. The N/A TM-30 fields mean the whole result is treated as unsupported.
-                if (!_firmwareSupported.GetValueOrDefault())
+                // only when no exception was thrown above. A reading that ClassifyResult marked
+                // unusable may confirm the capability but never denies it.
+                if (HasFullFirmwareCapability(attempt.Result)) _firmwareSupported = true;
+                else if (attempt.Success) _firmwareSupported = false;
+                // A false verdict overrides a "valid" reading. The N/A TM-30 fields mean the whole
+                // result is treated as unsupported.
+                if (_firmwareSupported == false)
                 {
                     attempt.Success = false;
                     attempt.Classification = "unsupportedFirmware";
@@ -221,8 +224,8 @@ namespace ElbeRa.C7000.Companion
             if (settled.Status == 2) return Blocked("incorrectMeasurementMode", "Flash standby is not supported", "Set the meter to ambient measurement. The companion supports ambient single readings only.", settled);
             if (settled.Status != 0 && settled.Status != 1) return Blocked("meterBusy", "The C-7000 is not ready", "Wait for the meter to become idle, then select Recheck. Current state: " + DeviceStatusName(settled.Status) + ".", settled);
 
-            // Remote mode is requested once per connection. _remote is reset only by
-            // SafeDisconnect, so a later refresh reuses the existing mode.
+            // Remote mode is requested once per connection. _remote is reset by SafeDisconnect
+            // and by a new connect, so a later refresh reuses the existing mode.
             if (!_remote)
             {
                 _sdk.SetRemoteMode(true);

@@ -75,9 +75,8 @@ namespace ElbeRa.C7000.Companion
             _disposed = true;
             _queue.CompleteAdding();
             // Waits up to five seconds; if work is still running, the background thread is left to
-            // end with the process.
-            _thread.Join(TimeSpan.FromSeconds(5));
-            _queue.Dispose();
+            // finish the queue and end with the process, and the queue stays undisposed for it.
+            if (_thread.Join(TimeSpan.FromSeconds(5))) _queue.Dispose();
         }
     }
 }

@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
+using System.Net;
 using System.Net.Security;
 using System.Net.Sockets;
 using System.Security.Authentication;
@@ -19,6 +21,7 @@ namespace ElbeRa.C7000.Companion.Tests
         {
             yield return Case("LAN bridge: pairing, control and a measurement over TLS", PairControlAndMeasure);
             yield return Case("LAN bridge: protocol errors before hello and on old sequences", ProtocolErrors);
+            yield return Case("mDNS: the announcements are heard on the adapter, and no response is answered", AnnouncementsWithoutEcho);
             yield return Case("bridge identity: a reload keeps the fingerprint, an unreadable file gives a new one", IdentityPersists);
         }
 
@@ -67,6 +70,8 @@ namespace ElbeRa.C7000.Companion.Tests
                 Assert(!(bool)remembered["requiresCode"], "a remembered authorization needs no code");
                 Assert(second.Request("pairingProof", second.Proof(otherInstallation, authorization, remembered, null, first.Key)).Kind == "pairingAccepted",
                     "the remembered device proves its key");
+                BridgeWireMessage switched = second.Request("pairingBegin", second.PairingBegin(installation, null));
+                Assert(switched.Kind == "error" && (string)switched.Payload["code"] == "invalidRequest", "pairing cannot switch to another installation");
                 BridgeWireMessage busy = second.Request("acquireControl", new Dictionary<string, object> { { "clientInstallationID", otherInstallation.ToString() } });
                 Assert(busy.Kind == "error" && (string)busy.Payload["code"] == "controllerBusy", "a second controller is refused");
 
@@ -94,6 +99,33 @@ namespace ElbeRa.C7000.Companion.Tests
                     client.Sequence = 1;
                     BridgeWireMessage replay = client.Request("heartbeat", new Dictionary<string, object>());
                     Assert(replay.Kind == "error" && (string)replay.Payload["code"] == "invalidSequence", "an old sequence ends the session");
+                }
+            }
+        }
+
+        private static void AnnouncementsWithoutEcho()
+        {
+            Meter();
+            using (UdpClient listener = new UdpClient(AddressFamily.InterNetwork))
+            {
+                listener.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
+                listener.Client.Bind(new IPEndPoint(IPAddress.Any, 5353));
+                listener.JoinMulticastGroup(IPAddress.Parse("224.0.0.251"), IPAddress.Loopback);
+                listener.Client.ReceiveTimeout = 200;
+                using (new Bridge())
+                {
+                    // The bridge's own announcements come back to it on the loopback adapter.
+                    int responses = 0;
+                    for (Stopwatch clock = Stopwatch.StartNew(); clock.ElapsedMilliseconds < 2500;)
+                    {
+                        try
+                        {
+                            IPEndPoint remote = null;
+                            if ((listener.Receive(ref remote)[2] & 0x80) != 0) responses++;
+                        }
+                        catch (SocketException) { }
+                    }
+                    Assert(responses >= 1 && responses <= 5, "the startup announcements are heard and none is answered (" + responses + " responses)");
                 }
             }
         }

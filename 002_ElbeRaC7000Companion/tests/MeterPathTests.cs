@@ -15,6 +15,7 @@ namespace ElbeRa.C7000.Companion.Tests
             yield return Case("meter path: connect, test measurement and ready through the SDK", MeasurementReachesTheSdk);
             yield return Case("meter path: ring, firmware and low light from the meter file", MeterFileBlockers);
             yield return Case("meter path: USB probe turns a missing meter into driver or recovery guidance", UsbProbeGuidance);
+            yield return Case("meter path: a meter that went away is put into remote mode again on reconnect", ReconnectRemoteMode);
         }
 
         private static void MeasurementReachesTheSdk()
@@ -82,6 +83,19 @@ namespace ElbeRa.C7000.Companion.Tests
                    && stale.Guidance.Contains("Recover C-7000 USB"), "a driver-ready meter without a session offers USB recovery");
             Meter("connected=0", "usb=absent");
             Assert(Preflight().UsbDriverState == "NotDetected", "no C-7000 on USB is reported as not detected");
+        }
+
+        private static void ReconnectRemoteMode()
+        {
+            Meter();
+            using (MeterEngine engine = new MeterEngine(new TorvonexMeterSdk(RuntimeDirectory, call => { })))
+            {
+                Assert(engine.ConnectAndPreflight().CanTest, "the meter connects in remote mode");
+                Meter("connected=0", "usb=absent");
+                Assert(engine.RefreshPreflight().Code == "disconnected", "the recheck sees the meter gone");
+                Meter();
+                Assert(engine.ConnectAndPreflight().Code == "firmwareVerificationRequired", "the reconnected meter enters remote mode again");
+            }
         }
 
         private static PreflightResult Preflight()
