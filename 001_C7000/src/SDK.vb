@@ -421,6 +421,12 @@ Public Class SDK
             Loop While (((CommResult = SDK.SKF_STATUS_COM.SUCCESS) Or (CommResult = SDK.SKF_STATUS_COM.WAIT_TIMEOUT)) AndAlso
                                                                                     (Not (ReceiveBuffer.Length = 0)))
             CommResult = C7000_CheckConnectModelName()
+            ' A device that fails the model or firmware check is closed again, so no handle stays
+            ' recorded for a failed connect.
+            If (Not (CommResult = SDK.SKF_STATUS_COM.SUCCESS)) Then
+                SkCommIo_CloseDevice(DeviceID)
+                DeviceID = NONE_DEVICE
+            End If
         End If
         Return CommResult
     End Function
@@ -835,11 +841,11 @@ Public Class SDK
             MeasResult.SSI.SSI2 = NOT_AVAILABLE_MESSAGE
             MeasResult.TLCI.TLCI = NOT_AVAILABLE_MESSAGE
             MeasResult.TLCI.TLMF = NOT_AVAILABLE_MESSAGE
-            For Each mTm30_Info In MeasResult.TM30.HueBins
-                mTm30_Info.Test_X = 0.0
-                mTm30_Info.Test_Y = 0.0
-                mTm30_Info.Refer_X = 0.0
-                mTm30_Info.Refer_Y = 0.0
+            For iCnt As Integer = 0 To 15
+                MeasResult.TM30.HueBins(iCnt).Test_X = 0.0
+                MeasResult.TM30.HueBins(iCnt).Test_Y = 0.0
+                MeasResult.TM30.HueBins(iCnt).Refer_X = 0.0
+                MeasResult.TM30.HueBins(iCnt).Refer_Y = 0.0
             Next
 
         End If
