@@ -424,8 +424,7 @@ Public Class SDK
             ' A device that fails the model or firmware check is closed again, so no handle stays
             ' recorded for a failed connect.
             If (Not (CommResult = SDK.SKF_STATUS_COM.SUCCESS)) Then
-                SkCommIo_CloseDevice(DeviceID)
-                DeviceID = NONE_DEVICE
+                SK_Disconnect()
             End If
         End If
         Return CommResult

@@ -156,9 +156,8 @@ namespace ElbeRa.C7000.Companion
                     // stop flag are rechecked about once a second.
                     byte[] request = socket.Receive(ref remote);
                     // Any query whose ASCII text contains the service label gets a full multicast
-                    // response. Of the header only the response flag is read, so no response, this
-                    // bridge's own or another's, is answered. The packet is not parsed as a DNS
-                    // question.
+                    // response; a response, this bridge's own or another's, never does. The packet
+                    // is not parsed as a DNS question.
                     if (ContainsAsciiIgnoringCase(request, "_elbera-c7k") && (request[2] & 0x80) == 0)
                     {
                         byte[] response = BuildResponse(120);
