@@ -6,7 +6,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 root="$PWD"
-companion="$root/002_ElbeRaC7000Companion/src/bin/Release/net48/ElbeRa.C7000.Companion.exe"
+companion="$root/ElbeRa.C7000.Companion/src/bin/Release/net48/ElbeRa.C7000.Companion.exe"
 [ -f "$companion" ] || ./build.sh
 runtime="$(stubs/build-runtime.sh)"
 meter="${C7000_STANDIN_METER:-/tmp/elbera-c7000-meter.txt}"

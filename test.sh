@@ -21,17 +21,17 @@ count() { # adds a runner's closing "N passed, N failed" line, or one failure wh
     if [ "$1" -ne 0 ] && { [ -z "$line" ] || [ "${line%% *}" -eq 0 ]; }; then failed=$((failed + 1)); fi
 }
 
-companion=002_ElbeRaC7000Companion/src/bin/Release/net48
+companion=ElbeRa.C7000.Companion/src/bin/Release/net48
 mono "$companion/ElbeRa.C7000.Companion.exe" --self-test | tee "$log"
 status=$?
 grep -qx "Companion self-test passed." "$log" && [ $status -eq 0 ] && passed=$((passed + 1)) || failed=$((failed + 1))
 
-(cd 001_C7000/tests/bin/Release/net48 && mono C7000.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
-(cd 001_C7000/example/bin/Release/net48 && mono C7000.Example.exe) | tee "$log"
+(cd C7000/tests/bin/Release/net48 && mono C7000.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
+(cd C7000/example/bin/Release/net48 && mono C7000.Example.exe) | tee "$log"
 grep -q "^SK_Disconnect: SUCCESS" "$log" && passed=$((passed + 1)) || failed=$((failed + 1))
 stubs/driver-download-standin.sh start
 trap 'stubs/driver-download-standin.sh stop' EXIT
-(cd 002_ElbeRaC7000Companion/tests/bin/Release/net48 && xvfb-run -a mono ElbeRa.C7000.Companion.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
+(cd ElbeRa.C7000.Companion/tests/bin/Release/net48 && xvfb-run -a mono ElbeRa.C7000.Companion.Tests.exe) | tee "$log"; count "${PIPESTATUS[0]}"
 
 rm -f "$log"
 echo "$passed passed, $failed failed"

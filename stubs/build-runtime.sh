@@ -10,6 +10,6 @@ mkdir -p "$here/build" "$runtime"
 gcc -shared -fPIC -O2 -Wall -o "$here/build/SkCommIo.dll" "$here/SkCommIo.c" -lm
 cp "$here/build/SkCommIo.dll" "$here/build/libsetupapi.so"
 cp "$here/build/SkCommIo.dll" "$here/build/libcfgmgr32.so"
-dotnet build "$here/../001_C7000/src/C7000.vbproj" -nologo -v q -c Release >/dev/null
-cp "$here/../001_C7000/src/bin/Release/net48/C7000_SDK.dll" "$here/C7000_SDK.dll.config" "$here/build/SkCommIo.dll" "$runtime/"
+dotnet build "$here/../C7000/src/C7000.vbproj" -nologo -v q -c Release >/dev/null
+cp "$here/../C7000/src/bin/Release/net48/C7000_SDK.dll" "$here/C7000_SDK.dll.config" "$here/build/SkCommIo.dll" "$runtime/"
 echo "$runtime"
