@@ -691,7 +691,7 @@ Public Class SDK
                 End If
             Next
 
-            MeasResult.PPFD = Chg_Sng2Str(Chg_Bin2Sng(&H948S), 0.0!, LIMITO_HIGH_PPFD, 1)
+            MeasResult.PPFD = Chg_Sng2Str(Chg_Bin2Sng(&H948S), LIMITO_LOW_PPFD, LIMITO_HIGH_PPFD, 1)
 
             If (IsNumeric(MeasResult.Illuminance.LUX) = True) Then
                 ' IsNumeric skips "Under" and "Over". A readable lux below 5 marks all colour
@@ -930,7 +930,7 @@ Public Class SDK
         Dim WorkBuffer As SK_COMM_BUFF
         ' 65 bytes. Commands are built one ASCII character per byte, and the longest sent here,
         ' "SCw,n,00000", is 11.
-        WorkBuffer.Buffer = New Byte(64) {}
+        WorkBuffer.Buffer = New Byte(MAX_CMDBUF_SIZE) {}
         WorkBuffer.Length = Command.Length
         For iCnt As Integer = 0 To Command.Length - 1
             WorkBuffer.Buffer(iCnt) = Asc(Command.Substring(iCnt, 1))

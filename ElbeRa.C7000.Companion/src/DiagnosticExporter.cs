@@ -15,8 +15,8 @@ internal static class DiagnosticExporter
         {
             SchemaVersion = "elbera.c7000.companion-diagnostics.v1",
             CreatedAtUtc = DateTime.UtcNow.ToString("o"),
-            CompanionVersion = "1.2.10-phase5",
-            ProtocolVersion = "1.0",
+            CompanionVersion = CompanionConstants.AppVersion,
+            ProtocolVersion = CompanionConstants.ProtocolVersion,
             WindowsVersion = Environment.OSVersion.VersionString,
             ProcessArchitecture = IntPtr.Size == 4 ? "x86" : "not-x86",
             Adapter = adapter == null ? null : new DiagnosticAdapter { Name = adapter.Name, InterfaceType = adapter.InterfaceType, OperationalStatus = adapter.OperationalStatus, IPv4Address = adapter.IPv4Address },

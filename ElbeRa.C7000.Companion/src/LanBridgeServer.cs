@@ -218,7 +218,7 @@ namespace ElbeRa.C7000.Companion
                     // bit, or anything larger leaves the loop, and the finally block closes the
                     // peer without replying.
                     int length = (lengthBytes[0] << 24) | (lengthBytes[1] << 16) | (lengthBytes[2] << 8) | lengthBytes[3];
-                    if (length <= 0 || length > 1024 * 1024) break;
+                    if (length <= 0 || length > BridgeWireProtocol.MaximumFrameBytes) break;
                     byte[] bytes = await ReadExactAsync(peer.Stream, length, peer.Cancellation.Token).ConfigureAwait(false);
                     if (bytes == null)
                     {
@@ -290,7 +290,7 @@ namespace ElbeRa.C7000.Companion
         {
             // A protocol major version other than 1 is answered once, and then the connection is
             // closed.
-            if (message.ProtocolMajor != 1)
+            if (message.ProtocolMajor != BridgeWireProtocol.ProtocolMajor)
             {
                 await SendErrorAsync(peer, message.MessageId, "incompatibleProtocol", "This companion requires ElbeRa C-7000 protocol major version 1.").ConfigureAwait(false);
                 ClosePeer(peer);
@@ -362,8 +362,8 @@ namespace ElbeRa.C7000.Companion
 
             System.Collections.Generic.Dictionary<string, object> capabilities = new System.Collections.Generic.Dictionary<string, object>
             {
-                { "protocolVersion", new System.Collections.Generic.Dictionary<string, object> { { "major", 1 }, { "minor", 0 } } },
-                { "bridgeVersion", "1.2.10-phase5" },
+                { "protocolVersion", new System.Collections.Generic.Dictionary<string, object> { { "major", BridgeWireProtocol.ProtocolMajor }, { "minor", BridgeWireProtocol.ProtocolMinor } } },
+                { "bridgeVersion", CompanionConstants.AppVersion },
                 { "bridgePlatform", Environment.OSVersion.VersionString },
                 { "processArchitecture", "x86" },
                 { "supportedMeterModels", new string[] { "C-7000" } },

@@ -172,8 +172,8 @@ namespace ElbeRa.C7000.Companion
                 new StopwatchMeasurementClockFactory(),
                 // Twenty seconds gives a meter that is still running its OEM boot/status
                 // handshake time to answer while preserving a visible failure for genuine hangs.
-                20000,
-                100,
+                CompanionConstants.MeasurementTimeoutMilliseconds,
+                CompanionConstants.PollIntervalMilliseconds,
                 _deviceProbe);
         }
 

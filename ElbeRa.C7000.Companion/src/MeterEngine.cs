@@ -37,7 +37,7 @@ namespace ElbeRa.C7000.Companion
             _pollMilliseconds = pollMilliseconds;
         }
 
-        public MeterEngine(IMeterSdk sdk) : this(sdk, new StopwatchMeasurementClockFactory(), 20000, 100, null)
+        public MeterEngine(IMeterSdk sdk) : this(sdk, new StopwatchMeasurementClockFactory(), CompanionConstants.MeasurementTimeoutMilliseconds, CompanionConstants.PollIntervalMilliseconds, null)
         {
         }
 
