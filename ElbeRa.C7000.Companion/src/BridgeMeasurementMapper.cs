@@ -1,15 +1,7 @@
 using System;
-using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
-using System.Net.Http;
-using System.Net.NetworkInformation;
-using System.Runtime.InteropServices;
-using System.Security;
-using System.Security.AccessControl;
-using System.Security.Principal;
-using System.Web.Script.Serialization;
 using ElbeRa.C7000.Proof;
 namespace ElbeRa.C7000.Companion {
     /// <summary>

@@ -1,5 +1,3 @@
-using System.IO.Compression;
-using System.Net.Http;
 namespace ElbeRa.C7000.Companion {
     /// <summary>
     /// Outcome of a driver package install.

@@ -82,7 +82,7 @@ namespace ElbeRa.C7000.Companion
                 // The hash check runs after the file stream is closed, so the whole archive is on
                 // disk before it is read back.
                 RequireHash(archivePath, PackageSha256, "official Torvonex package");
-                using (var archive = System.IO.Compression.ZipFile.OpenRead(archivePath))
+                using (var archive = ZipFile.OpenRead(archivePath))
                 {
                     // SingleOrDefault throws if the archive holds more than one matching entry, so
                     // an ambiguous package is rejected instead of picking one.

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Concurrent;
+using System.Collections.Generic;
 using System.Diagnostics;
 using System.Globalization;
 using System.IO;
@@ -360,9 +361,9 @@ namespace ElbeRa.C7000.Companion
             }
             peer.HelloReceived = true;
 
-            System.Collections.Generic.Dictionary<string, object> capabilities = new System.Collections.Generic.Dictionary<string, object>
+            Dictionary<string, object> capabilities = new Dictionary<string, object>
             {
-                { "protocolVersion", new System.Collections.Generic.Dictionary<string, object> { { "major", BridgeWireProtocol.ProtocolMajor }, { "minor", BridgeWireProtocol.ProtocolMinor } } },
+                { "protocolVersion", new Dictionary<string, object> { { "major", BridgeWireProtocol.ProtocolMajor }, { "minor", BridgeWireProtocol.ProtocolMinor } } },
                 { "bridgeVersion", CompanionConstants.AppVersion },
                 { "bridgePlatform", Environment.OSVersion.VersionString },
                 { "processArchitecture", "x86" },
@@ -399,7 +400,7 @@ namespace ElbeRa.C7000.Companion
             // A saved authorization is recognised only when the client names an ID the pairing
             // authority still holds. Otherwise the challenge asks for the pairing code.
             bool remembered = peer.PendingAuthorizationId.HasValue && _pairing.HasAuthorization(peer.PendingAuthorizationId.Value);
-            System.Collections.Generic.Dictionary<string, object> challenge = new System.Collections.Generic.Dictionary<string, object>
+            Dictionary<string, object> challenge = new Dictionary<string, object>
             {
                 { "bridgeID", _identity.BridgeId.ToString("D").ToLowerInvariant() },
                 { "bridgeName", _identity.BridgeName },
@@ -462,7 +463,7 @@ namespace ElbeRa.C7000.Companion
             }
             peer.Authorized = true;
             peer.AuthorizationId = result.AuthorizationId;
-            System.Collections.Generic.Dictionary<string, object> accepted = new System.Collections.Generic.Dictionary<string, object>
+            Dictionary<string, object> accepted = new Dictionary<string, object>
             {
                 { "bridgeID", _identity.BridgeId.ToString("D").ToLowerInvariant() },
                 { "bridgeName", _identity.BridgeName },
@@ -538,7 +539,7 @@ namespace ElbeRa.C7000.Companion
         {
             RequireAuthorized(peer);
             _lease.Heartbeat(peer.Id);
-            System.Collections.Generic.Dictionary<string, object> payload = new System.Collections.Generic.Dictionary<string, object>
+            Dictionary<string, object> payload = new Dictionary<string, object>
             {
                 { "sentAt", DateTime.UtcNow.ToString("o", CultureInfo.InvariantCulture) }
             };
@@ -592,7 +593,7 @@ namespace ElbeRa.C7000.Companion
             CancellationTokenSource measurementCancellation = peer.MeasurementCancellation;
             try
             {
-                System.Collections.Generic.Dictionary<string, object> busyStatus = BridgeMeasurementMapper.MapStatus(_preflightProvider());
+                Dictionary<string, object> busyStatus = BridgeMeasurementMapper.MapStatus(_preflightProvider());
                 busyStatus["state"] = "measuring";
                 busyStatus["message"] = "C-7000 test measurement in progress.";
                 busyStatus["correctiveAction"] = null;
@@ -608,7 +609,7 @@ namespace ElbeRa.C7000.Companion
                 _measurementObserver(outcome.Attempt);
                 // When no session ID is set, a fresh one fills its place so the result always has
                 // a value.
-                System.Collections.Generic.Dictionary<string, object> result = BridgeMeasurementMapper.MapAttempt(outcome.Attempt, attemptId, peer.SessionId ?? Guid.NewGuid(), peer.ElbeRaVersion, outcome.Preflight);
+                Dictionary<string, object> result = BridgeMeasurementMapper.MapAttempt(outcome.Attempt, attemptId, peer.SessionId ?? Guid.NewGuid(), peer.ElbeRaVersion, outcome.Preflight);
                 await SendAsync(peer, "measurementResult", result, message.MessageId, peer.SessionId).ConfigureAwait(false);
             }
             finally
@@ -639,7 +640,7 @@ namespace ElbeRa.C7000.Companion
             // closed, so this device must pair again next time.
             if (peer.AuthorizationId.HasValue) _pairing.Revoke(peer.AuthorizationId.Value);
             _lease.Release(peer.Id);
-            await SendAsync(peer, "goodbye", new System.Collections.Generic.Dictionary<string, object>(), message.MessageId, peer.SessionId).ConfigureAwait(false);
+            await SendAsync(peer, "goodbye", new Dictionary<string, object>(), message.MessageId, peer.SessionId).ConfigureAwait(false);
             _logs.Info("pairing.revoked", "A ElbeRa device revoked its remembered authorization.");
             PublishSnapshot();
             ClosePeer(peer);
@@ -650,7 +651,7 @@ namespace ElbeRa.C7000.Companion
             // goodbye releases the lease without any authorization check, and always closes the
             // connection.
             _lease.Release(peer.Id);
-            await SendAsync(peer, "goodbye", new System.Collections.Generic.Dictionary<string, object>(), message.MessageId, peer.SessionId).ConfigureAwait(false);
+            await SendAsync(peer, "goodbye", new Dictionary<string, object>(), message.MessageId, peer.SessionId).ConfigureAwait(false);
             ClosePeer(peer);
         }
 
@@ -684,7 +685,7 @@ namespace ElbeRa.C7000.Companion
             string disposition = classification == "securityFailure" ? "rejectRequest"
                 : classification == "protocolFailure" ? "failBeforeDMX"
                 : classification == "transient" ? "retryOnce" : "pauseAndBlackout";
-            System.Collections.Generic.Dictionary<string, object> error = new System.Collections.Generic.Dictionary<string, object>
+            Dictionary<string, object> error = new Dictionary<string, object>
             {
                 { "code", code },
                 { "classification", classification },
@@ -700,7 +701,7 @@ namespace ElbeRa.C7000.Companion
         private async Task SendAsync(
             BridgePeer peer,
             string kind,
-            System.Collections.Generic.Dictionary<string, object> payload,
+            Dictionary<string, object> payload,
             Guid? correlationId,
             Guid? sessionId)
         {
