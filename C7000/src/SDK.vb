@@ -570,7 +570,7 @@ Public Class SDK
 
                 Case 3
                     ' Shutter speed
-                    CommResult = CommandCtr_String("SSw,0," & CInt(MeasConfig.ShutterSpeed + 1).ToString("00"), ReceiveBuffer)
+                    CommResult = CommandCtr_String("SSw,0," & (MeasConfig.ShutterSpeed + 1).ToString("00"), ReceiveBuffer)
 
                 Case 4
                     ' Single/Continued Mode Function
@@ -594,14 +594,14 @@ Public Class SDK
     Public Function SK_GetMeasuringResult(ByRef MeasResult As SKS_MEAS_RESULT) As Long
         Dim ReturnStatus As Long
         Dim PeakValue As Single = 0.0!
-        Dim l_10w_lim_flag As Integer = 0
+        Dim lim_flag As Integer = 0
 
         ReturnStatus = CommandCtr_String("NR", ReceiveBuffer)
         MeasResult.ResultFlag = SKF_RESULT_VALUE.VALUE_NONE
 
         ' The length check guards every fixed offset below. The last field read, PPFD at &H948
         ' (2376), ends at byte 2379, the last byte of a 2380-byte reply.
-        If ((ReturnStatus = SDK.SKF_STATUS_COM.SUCCESS) AndAlso (MEAS_RESULT_LENGTH = CType(ReceiveBuffer.Length, Integer))) Then
+        If ((ReturnStatus = SDK.SKF_STATUS_COM.SUCCESS) AndAlso (MEAS_RESULT_LENGTH = ReceiveBuffer.Length)) Then
             MeasResult.ResultFlag = SKF_RESULT_VALUE.VALUE_ON
 
             If (NowConfig.MeasuringMode = SDK.SKF_MEASURING_MODE.AMBIENT) Then
@@ -655,18 +655,18 @@ Public Class SDK
             ' 9999.9. Flag 3 is set later for a readable lux below CALCUL_LIMITO_LX and leaves the
             ' spectra already stored.
             If (MeasResult.Illuminance.LUX = LIMITO_LOW_MESSAGE) Then
-                l_10w_lim_flag = 1
+                lim_flag = 1
             ElseIf (MeasResult.Illuminance.LUX = LIMITO_HIGH_MESSAGE) Then
-                l_10w_lim_flag = 2
+                lim_flag = 2
             End If
 
             For iCnt As Integer = 0 To SKF_WAVELENGTH_5NM_COUNT - 1
                 ' 81 values 4 bytes apart from &H1AC; the last ends at &H2EF, just before the 1 nm
                 ' block at &H2F1.
                 MeasResult.SpectralData_5nm(iCnt) = Chg_Bin2Sng(&H1ACS + iCnt * 4)
-                If (l_10w_lim_flag = 1) Then
+                If (lim_flag = 1) Then
                     MeasResult.SpectralData_5nm(iCnt) = 0.0!
-                ElseIf (l_10w_lim_flag = 2) Then
+                ElseIf (lim_flag = 2) Then
                     MeasResult.SpectralData_5nm(iCnt) = 9999.9!
                 End If
             Next
@@ -675,9 +675,9 @@ Public Class SDK
                 ' 401 values 4 bytes apart; the last, for 780 nm, starts at byte 2353 and ends at
                 ' 2356.
                 MeasResult.SpectralData_1nm(iCnt) = Chg_Bin2Sng(&H2F1S + iCnt * 4)
-                If (l_10w_lim_flag = 1) Then
+                If (lim_flag = 1) Then
                     MeasResult.SpectralData_1nm(iCnt) = 0.0!
-                ElseIf (l_10w_lim_flag = 2) Then
+                ElseIf (lim_flag = 2) Then
                     MeasResult.SpectralData_1nm(iCnt) = 9999.9!
                 End If
 
@@ -710,7 +710,7 @@ Public Class SDK
                     For iCnt As Integer = 0 To 14
                         MeasResult.ColorRenditionIndexes.Ri(iCnt) = LIMITO_LOW_MESSAGE
                     Next
-                    l_10w_lim_flag = 3
+                    lim_flag = 3
                 End If
             End If
 
@@ -730,7 +730,7 @@ Public Class SDK
             End If
             '' /** SSI,TLCI,TM-30
 
-            ReturnStatus = GetExtendResult(MeasResult, l_10w_lim_flag)
+            ReturnStatus = GetExtendResult(MeasResult, lim_flag)
 
         End If
 
@@ -1020,7 +1020,7 @@ Public Class SDK
     Private Function Chg_Bin2Sng(ByVal Start As Integer) As Single
 
         Dim SngBuff As Byte() = New Byte(4) {}
-        Dim ReturnStatus As Single = 0.0!
+        Dim ReturnValue As Single = 0.0!
         ' The device sends each value most significant byte first; filling SngBuff from index 3
         ' down to 0 reverses the bytes for the little-endian copy below. Only four of the five
         ' bytes are used.
@@ -1028,24 +1028,24 @@ Public Class SDK
             SngBuff(iCnt) = ReceiveBuffer.Buffer(Start)
             Start += 1
         Next
-        Byte2Single(ReturnStatus, SngBuff(0), 4)
+        Byte2Single(ReturnValue, SngBuff(0), 4)
 
-        Return ReturnStatus
+        Return ReturnValue
 
     End Function
 
     Private Function Chg_Bin2Dbl(ByVal Start As Integer) As Double
 
         Dim DblBuff As Byte() = New Byte(8) {}
-        Dim ReturnStatus As Double = 0.0!
+        Dim ReturnValue As Double = 0.0!
         ' Same reversal for an eight-byte Double: wire bytes B0..B7 land as B7..B0.
         For iCnt As Integer = 7 To 0 Step -1
             DblBuff(iCnt) = ReceiveBuffer.Buffer(Start)
             Start += 1
         Next
-        Byte2Double(ReturnStatus, DblBuff(0), 8)
+        Byte2Double(ReturnValue, DblBuff(0), 8)
 
-        Return ReturnStatus
+        Return ReturnValue
 
     End Function
 

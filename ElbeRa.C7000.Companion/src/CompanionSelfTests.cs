@@ -604,7 +604,7 @@ namespace ElbeRa.C7000.Companion
                     PairingVerificationRequest request = new PairingVerificationRequest
                     {
                         ClientInstallationId = installationId,
-                        ClientName = "Phase 3 Test iPhone",
+                        ClientName = "Test iPhone",
                         ClientNonce = Convert.ToBase64String(Encoding.UTF8.GetBytes("client nonce")),
                         BridgeNonce = Convert.ToBase64String(Encoding.UTF8.GetBytes("bridge nonce")),
                         FingerprintSha256 = "0123456789abcdef0123456789abcdef0123456789abcdef0123456789abcdef",
@@ -769,7 +769,7 @@ namespace ElbeRa.C7000.Companion
                 DurationMilliseconds = 3210,
                 Success = true,
                 Classification = "valid",
-                Explanation = "Complete Phase 3 connection test.",
+                Explanation = "Complete connection test.",
                 Result = CompleteResult()
             }, Guid.Parse("bbbbbbbb-bbbb-4bbb-8bbb-bbbbbbbbbbbb"),
             Guid.Parse("cccccccc-cccc-4ccc-8ccc-cccccccccccc"),

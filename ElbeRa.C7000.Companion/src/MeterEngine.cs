@@ -257,10 +257,9 @@ namespace ElbeRa.C7000.Companion
         private DeviceSnapshot WaitForSettledDevice()
         {
             var clock = _clockFactory.Start();
-            DeviceSnapshot snapshot = null;
             while (clock.ElapsedMilliseconds < _timeoutMilliseconds)
             {
-                snapshot = _sdk.GetDeviceInfo();
+                var snapshot = _sdk.GetDeviceInfo();
                 if (snapshot.Status != 3 && snapshot.Status != 4) return snapshot;
                 clock.Sleep(_pollMilliseconds);
             }

@@ -91,9 +91,9 @@ namespace ElbeRa.C7000.Companion
                 error = null;
                 return true;
             }
-            catch (Exception error2)
+            catch (Exception exception)
             {
-                error = "The runtime works for this session, but Windows could not remember its folder: " + error2.Message;
+                error = "The runtime works for this session, but Windows could not remember its folder: " + exception.Message;
                 return false;
             }
         }
